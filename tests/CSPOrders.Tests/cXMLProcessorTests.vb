@@ -6,8 +6,9 @@ Public Class cXMLProcessorTests
     Private ReadOnly _orders As String = Path.Combine(_root, "orders")
     Private ReadOnly _errors As String = Path.Combine(_root, "errors")
     Private ReadOnly _sample As String = File.ReadAllText(Path.Combine(AppContext.BaseDirectory, SampleFile))
+    Private _endpoint As InvoiceEndpoint.InvoiceEndpoint
 
-    Private Function NewProcessor(Optional strURL As String = "http://127.0.0.1:1/cxml/invoices/", Optional strSecret As String = "s3cret") As CSPOrders.cXMLProcessor
+    Private Function NewProcessor(Optional strURL As String = "", Optional strSecret As String = "s3cret") As CSPOrders.cXMLProcessor
         Return New CSPOrders.cXMLProcessor(strURL, _orders, _errors, "NetworkID", "SUPPLIER-7", strSecret)
     End Function
 
@@ -16,7 +17,18 @@ Public Class cXMLProcessorTests
         Return processor.RetrieveOrder(SampleFile)
     End Function
 
+    ' Starts the stand-in invoice endpoint on a free loopback port and returns its URL.
+    Private Function StartEndpoint() As String
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim intPort As Integer = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        _endpoint = New InvoiceEndpoint.InvoiceEndpoint(intPort, "SUPPLIER-7", "s3cret")
+        Return "http://127.0.0.1:" & intPort & "/cxml/invoices/"
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
+        _endpoint?.Dispose()
         If Directory.Exists(_root) Then Directory.Delete(_root, True)
     End Sub
 
@@ -120,5 +132,24 @@ Public Class cXMLProcessorTests
         processor.WriteErrorXMLFile("b.xml", xFirst)
         processor.WriteErrorXMLFile("b.xml", xSecond)
         Assert.Equal("second", XDocument.Load(Path.Combine(_errors, "b.xml")).Root.Name.LocalName)
+    End Sub
+
+    <Fact>
+    Public Sub SendOrder_AcceptedInvoiceGivesOK()
+        Dim processor = NewProcessor(StartEndpoint())
+        Assert.Equal("OK", processor.SendOrder(RetrieveSample(processor)))
+        Assert.Empty(Directory.GetFiles(_errors))
+    End Sub
+
+    <Fact>
+    Public Sub SendOrder_RefusedInvoiceWritesErrorFilesWithTheSecretMasked()
+        Dim processor = NewProcessor(StartEndpoint(), "wrong")
+        Assert.StartsWith("401: ", processor.SendOrder(RetrieveSample(processor)))
+
+        Dim xReply As XDocument = XDocument.Load(Path.Combine(_errors, "ERROR_" & SampleFile))
+        Assert.Equal("401", xReply.XPathSelectElement("cXML/Response/Status").Attribute("code").Value)
+        Dim xInvoice As XDocument = XDocument.Load(Path.Combine(_errors, "ERROR_CXML_" & SampleFile))
+        Assert.Equal("********", xInvoice.XPathSelectElement("cXML/Header/Sender/Credential/SharedSecret").Value)
+        Assert.Equal("PO-1001", xInvoice.XPathSelectElement("cXML/Request/InvoiceDetailRequest/InvoiceDetailRequestHeader").Attribute("invoiceID").Value)
     End Sub
 End Class
