@@ -257,9 +257,10 @@ Public Class cXMLProcessor
 
         For Each drItem As DataRow In dsData.Tables("ItemOut").Rows
             ' The order line number fills both invoiceLineNumber and the item reference
-            ' lineNumber. A null Charge becomes 0.0. Null text columns become empty strings, which
+            ' lineNumber. The line's Charge fills both its subtotal and gross amounts (the line tax is
+            ' 0), and a null Charge becomes 0.0. Null text columns become empty strings, which
             ' then produce empty attributes or elements.
-            xInvoice.XPathSelectElement("cXML/Request/InvoiceDetailRequest/InvoiceDetailOrder").Add(CreateInvoiceDetailItem(If(drItem.IsNull("Quantity"), "", drItem("Quantity")), If(drItem.IsNull("LineNumber"), "", drItem("LineNumber")), If(drItem.IsNull("UnitOfMeasure"), "", drItem("UnitOfMeasure")), If(drItem.IsNull("ChargeCurrency"), "", drItem("ChargeCurrency")), If(drItem.IsNull("UnitPrice"), "", drItem("UnitPrice")), If(drItem.IsNull("LineNumber"), "", drItem("LineNumber")), If(drItem.IsNull("ItemID"), "", drItem("ItemID")), If(drItem.IsNull("Description"), "", drItem("Description")), If(drItem.IsNull("Charge"), 0.0, drItem("Charge")), CStr(iTotal), xns))
+            xInvoice.XPathSelectElement("cXML/Request/InvoiceDetailRequest/InvoiceDetailOrder").Add(CreateInvoiceDetailItem(If(drItem.IsNull("Quantity"), "", drItem("Quantity")), If(drItem.IsNull("LineNumber"), "", drItem("LineNumber")), If(drItem.IsNull("UnitOfMeasure"), "", drItem("UnitOfMeasure")), If(drItem.IsNull("ChargeCurrency"), "", drItem("ChargeCurrency")), If(drItem.IsNull("UnitPrice"), "", drItem("UnitPrice")), If(drItem.IsNull("LineNumber"), "", drItem("LineNumber")), If(drItem.IsNull("ItemID"), "", drItem("ItemID")), If(drItem.IsNull("Description"), "", drItem("Description")), If(drItem.IsNull("Charge"), 0.0, drItem("Charge")), If(drItem.IsNull("Charge"), 0.0, drItem("Charge")), xns))
         Next
 
         ' Subtotal, net and due amounts all take the order total. The two empty arguments and the

@@ -87,6 +87,8 @@ Public Class cXMLProcessorTests
         Assert.Equal(2, xeItems.Count)
         Assert.Equal("PART-B", xeItems(1).XPathSelectElement("InvoiceDetailItemReference/ItemID/SupplierPartID").Value)
         Assert.Equal("25.00", xeItems(0).XPathSelectElement("SubtotalAmount/Money").Value)
+        Assert.Equal("25.00", xeItems(0).XPathSelectElement("GrossAmount/Money").Value)
+        Assert.Equal("40.00", xeItems(1).XPathSelectElement("GrossAmount/Money").Value)
         Dim xeSummary As XElement = xInvoice.XPathSelectElement("cXML/Request/InvoiceDetailRequest/InvoiceDetailSummary")
         For Each strAmount In {"SubtotalAmount", "NetAmount", "DueAmount"}
             Assert.Equal("65.00", xeSummary.Element(strAmount).Element("Money").Value)
