@@ -486,7 +486,7 @@ Public Class cXMLProcessor
         Return xeLineItem
     End Function
 
-    Private Function CreateInvoiceDetailSummary(strSubTotal As String, strSpecialHandlingAmount As String, strhippingAmount As String, strNetAmount As String, strDueAmount As String, strCurrency As String, xns As XNamespace) As XElement
+    Private Function CreateInvoiceDetailSummary(strSubTotal As String, strSpecialHandlingAmount As String, strShippingAmount As String, strNetAmount As String, strDueAmount As String, strCurrency As String, xns As XNamespace) As XElement
         Dim xeDetailSummary As New XElement("InvoiceDetailSummary",
                                 New XElement("SubtotalAmount",
                                     New XElement("Money", New XAttribute("currency", strCurrency), strSubTotal)
