@@ -306,13 +306,13 @@ Public Class cXMLProcessor
     ''' <param name="strSharedSecret">The expected Shared Secret</param>
     ''' <returns>True or False</returns>
     Public Function AuthenticateCXML(strXML As String, strIdentity As String, strSharedSecret As String) As Boolean
-        Dim xeIdentity As XDocument = ProcessXML(strXML)
+        Dim xDoc As XDocument = ProcessXML(strXML)
         Dim returnValue As Boolean
 
         ' strXML is the raw cXML text. A missing Identity or SharedSecret element throws instead
         ' of returning False.
-        Dim strSenderIdentity As String = xeIdentity.XPathSelectElement("cXML/Header/Sender/Credential/Identity").Value
-        Dim strSenderSharedSecret As String = xeIdentity.XPathSelectElement("cXML/Header/Sender/Credential/SharedSecret").Value
+        Dim strSenderIdentity As String = xDoc.XPathSelectElement("cXML/Header/Sender/Credential/Identity").Value
+        Dim strSenderSharedSecret As String = xDoc.XPathSelectElement("cXML/Header/Sender/Credential/SharedSecret").Value
 
         ' String.Equals compares ordinally and case-sensitively. "And" evaluates both comparisons,
         ' so both are always made.
@@ -336,7 +336,7 @@ Public Class cXMLProcessor
     Private Function CreateCXML(strPayLoadID As String) As XDocument
         ' The "K" specifier adds the local UTC offset, such as +10:00, to the timestamp. This is
         ' the DTD used for invoices.
-        Dim xeNewCXML As New XDocument(New XDeclaration("1.0", "utf-8", Nothing),
+        Dim xNewCXML As New XDocument(New XDeclaration("1.0", "utf-8", Nothing),
             New XDocumentType("cXML", Nothing, "http://xml.cXML.org/schemas/cXML/1.2.020/InvoiceDetail.dtd", Nothing),
             New XElement("cXML",
                 New XAttribute("timestamp", Date.Now.ToString("yyyy-MM-dd\THH:mm:ssK")),
@@ -344,14 +344,14 @@ Public Class cXMLProcessor
                 New XAttribute("version", "1.2.020")
             )
         )
-        Return xeNewCXML
+        Return xNewCXML
     End Function
 
     ''' <summary>
     ''' Used for status replies, which point at the general cXML DTD but keep version 1.2.020.
     ''' </summary>
     Private Function CreateCXML(strPayLoadID As String, strDocTypeUrl As String) As XDocument
-        Dim xeNewCXML As New XDocument(New XDeclaration("1.0", "utf-8", Nothing),
+        Dim xNewCXML As New XDocument(New XDeclaration("1.0", "utf-8", Nothing),
             New XDocumentType("cXML", Nothing, strDocTypeUrl, Nothing),
             New XElement("cXML",
                 New XAttribute("timestamp", Date.Now.ToString("yyyy-MM-dd\THH:mm:ssK")),
@@ -359,7 +359,7 @@ Public Class cXMLProcessor
                 New XAttribute("version", "1.2.020")
             )
         )
-        Return xeNewCXML
+        Return xNewCXML
     End Function
 
     ''' <summary>
@@ -559,31 +559,31 @@ Public Class cXMLProcessor
     End Function
 
     Private Function GetFileDetails(strPath As String) As DataTable
-        Dim dtRow As DataTable = New DataTable("File")
-        dtRow.Columns.Add("Path", GetType(String))
-        dtRow.Columns.Add("Filename", GetType(String))
+        Dim dtFile As DataTable = New DataTable("File")
+        dtFile.Columns.Add("Path", GetType(String))
+        dtFile.Columns.Add("Filename", GetType(String))
 
-        Dim drNewRow As DataRow = dtRow.NewRow
+        Dim drNewRow As DataRow = dtFile.NewRow
         drNewRow("Path") = strPath
         drNewRow("Filename") = IO.Path.GetFileName(strPath)
-        dtRow.Rows.Add(drNewRow)
+        dtFile.Rows.Add(drNewRow)
 
-        Return dtRow
+        Return dtFile
     End Function
 
     Private Function GetHeaderTable(xDocument As XDocument) As DataTable
-        Dim dtRow As DataTable = New DataTable("Header")
-        dtRow.Columns.Add("PayloadID", GetType(String))
-        dtRow.Columns.Add("Timestamp", GetType(Date))
-        dtRow.Columns.Add("FromDomain", GetType(String))
-        dtRow.Columns.Add("FromIdentity", GetType(String))
-        dtRow.Columns.Add("ToDomain", GetType(String))
-        dtRow.Columns.Add("ToIdentity", GetType(String))
-        dtRow.Columns.Add("SenderDomain", GetType(String))
-        dtRow.Columns.Add("SenderIdentity", GetType(String))
-        dtRow.Columns.Add("SharedSecret", GetType(String))
+        Dim dtHeader As DataTable = New DataTable("Header")
+        dtHeader.Columns.Add("PayloadID", GetType(String))
+        dtHeader.Columns.Add("Timestamp", GetType(Date))
+        dtHeader.Columns.Add("FromDomain", GetType(String))
+        dtHeader.Columns.Add("FromIdentity", GetType(String))
+        dtHeader.Columns.Add("ToDomain", GetType(String))
+        dtHeader.Columns.Add("ToIdentity", GetType(String))
+        dtHeader.Columns.Add("SenderDomain", GetType(String))
+        dtHeader.Columns.Add("SenderIdentity", GetType(String))
+        dtHeader.Columns.Add("SharedSecret", GetType(String))
 
-        Dim drNewRow As DataRow = dtRow.NewRow
+        Dim drNewRow As DataRow = dtHeader.NewRow
         drNewRow("PayloadID") = xDocument.Element("cXML").Attribute("payloadID").Value
         ' The timestamp text is converted to Date by the typed column.
         drNewRow("Timestamp") = xDocument.Element("cXML").Attribute("timestamp").Value
@@ -595,9 +595,9 @@ Public Class cXMLProcessor
         drNewRow("SenderIdentity") = xDocument.XPathSelectElement("cXML/Header/Sender/Credential/Identity").Value
         drNewRow("SharedSecret") = xDocument.XPathSelectElement("cXML/Header/Sender/Credential/SharedSecret").Value
 
-        dtRow.Rows.Add(drNewRow)
+        dtHeader.Rows.Add(drNewRow)
 
-        Return dtRow
+        Return dtHeader
     End Function
 
     ''' <summary>
