@@ -161,7 +161,7 @@ Public Class cXMLProcessor
         Dim strResult As String = ""
         Dim strFilename As String = ""
         Dim strOrderID As String = ""
-        Dim uReply As String = ""
+        Dim strReply As String = ""
 
         ' Filename and PayloadID stay empty when their tables have no rows. The invoice is still
         ' built and posted.
@@ -175,9 +175,9 @@ Public Class cXMLProcessor
 
         Dim xInvoice As XDocument = CreateInvoice(strOrderID, dsData)
         ' The invoice reuses the order's PayloadID as its own payloadID.
-        uReply = Post(Me.CoupaURL, XMLToString(xInvoice, Encoding.UTF8))
+        strReply = Post(Me.CoupaURL, XMLToString(xInvoice, Encoding.UTF8))
         ' Parse throws on an empty or non-XML reply rather than returning Nothing.
-        Dim xReply As XDocument = XDocument.Parse(uReply)
+        Dim xReply As XDocument = XDocument.Parse(strReply)
 
         If xReply Is Nothing Then
             strResult = "No Response!"
@@ -216,14 +216,14 @@ Public Class cXMLProcessor
         Dim xInvoice As New XDocument
         ' XNamespace.Xml produces the xml:lang attributes on names, descriptions and tax elements.
         Dim xns As XNamespace = XNamespace.Xml
-        Dim iTotal As Decimal = 0D
+        Dim decTotal As Decimal = 0D
         Dim strOrderID As String = ""
         ' Every table named in this method (OrderRequestHeader, Header, ShipTo, BillTo, ItemOut)
         ' must be present in the DataSet, even if empty. Tables("name") gives Nothing for a
         ' missing table, and the Rows access then throws. With no order header row, the total
         ' stays 0 and the order ID stays empty.
         If dsData.Tables("OrderRequestHeader").Rows.Count > 0 Then
-            iTotal = Convert.ToDecimal(dsData.Tables("OrderRequestHeader").Rows(0).Item("Total"))
+            decTotal = Convert.ToDecimal(dsData.Tables("OrderRequestHeader").Rows(0).Item("Total"))
             strOrderID = CType(dsData.Tables("OrderRequestHeader").Rows(0).Item("OrderID"), String)
         End If
         xInvoice = CreateCXML(strPayloadID)
@@ -266,7 +266,7 @@ Public Class cXMLProcessor
         ' Subtotal, net and due amounts all take the order total. The two empty arguments and the
         ' currency "AUD" go to CreateInvoiceDetailSummary, which does not write the special
         ' handling or shipping values. CStr formats the Decimal with the current culture.
-        xInvoice.XPathSelectElement("cXML/Request/InvoiceDetailRequest").Add(CreateInvoiceDetailSummary(CStr(iTotal), "", "", CStr(iTotal), CStr(iTotal), "AUD", xns))
+        xInvoice.XPathSelectElement("cXML/Request/InvoiceDetailRequest").Add(CreateInvoiceDetailSummary(CStr(decTotal), "", "", CStr(decTotal), CStr(decTotal), "AUD", xns))
         Return xInvoice
     End Function
 
